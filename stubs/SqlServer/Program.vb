@@ -151,8 +151,8 @@ Public Module Program
     Private Sub Execute(ByVal sql As String, ByVal parameters As List(Of SqliteParameter), ByVal w As BinaryWriter, ByVal doneToken As Byte)
         SyncLock db
             Using command As SqliteCommand = db.CreateCommand()
-                ' SQLite makes a column an identity when it is declared INTEGER PRIMARY KEY
-                command.CommandText = Regex.Replace(sql, "\bint\s+IDENTITY\s*\(\s*\d+\s*,\s*\d+\s*\)", "INTEGER", RegexOptions.IgnoreCase)
+                ' SQLite makes a column an identity when it is declared INTEGER PRIMARY KEY; AUTOINCREMENT, as IDENTITY, reuses no id
+                command.CommandText = Regex.Replace(sql, "\bint\s+IDENTITY\s*\(\s*\d+\s*,\s*\d+\s*\)([^,]*PRIMARY\s+KEY)", "INTEGER$1 AUTOINCREMENT", RegexOptions.IgnoreCase)
                 command.Parameters.AddRange(parameters)
                 Using reader As SqliteDataReader = command.ExecuteReader()
                     Dim counted As Integer = -1
