@@ -93,25 +93,25 @@ Public Module Program
     
     '''<summary>A SQL batch (type 1) or an RPC of sp_executesql (type 3): runs it and writes its tokens.</summary>
     Private Sub Query(ByVal type As Byte, ByVal data As Byte(), ByVal w As BinaryWriter)
-        Dim r As New BinaryReader(New MemoryStream(data))
-        r.ReadBytes(r.ReadInt32() - 4) ' ALL_HEADERS
-        Dim parameters As New List(Of SqliteParameter)
-        Dim sql As String
-        If type = 1 Then
-            sql = Encoding.Unicode.GetString(r.ReadBytes(data.Length - CInt(r.BaseStream.Position)))
-        Else
-            r.ReadBytes(6) ' 0xFFFF, procedure id 10 (sp_executesql), option flags
-            Do While r.BaseStream.Position < data.Length
-                Dim name As String = Encoding.Unicode.GetString(r.ReadBytes(r.ReadByte() * 2))
-                r.ReadByte() ' status
-                parameters.Add(New SqliteParameter(name, ReadValue(r)))
-            Loop
-            ' first the statement, then the declarations, then the values
-            sql = CStr(parameters(0).Value)
-            parameters.RemoveRange(0, 2)
-        End If
         Dim status As Integer = 0
         Try
+            Dim r As New BinaryReader(New MemoryStream(data))
+            r.ReadBytes(r.ReadInt32() - 4) ' ALL_HEADERS
+            Dim parameters As New List(Of SqliteParameter)
+            Dim sql As String
+            If type = 1 Then
+                sql = Encoding.Unicode.GetString(r.ReadBytes(data.Length - CInt(r.BaseStream.Position)))
+            Else
+                r.ReadBytes(6) ' 0xFFFF, procedure id 10 (sp_executesql), option flags
+                Do While r.BaseStream.Position < data.Length
+                    Dim name As String = Encoding.Unicode.GetString(r.ReadBytes(r.ReadByte() * 2))
+                    r.ReadByte() ' status
+                    parameters.Add(New SqliteParameter(name, ReadValue(r)))
+                Loop
+                ' first the statement, then the declarations, then the values
+                sql = CStr(parameters(0).Value)
+                parameters.RemoveRange(0, 2)
+            End If
             Execute(sql, parameters, w, If(type = 1, &HFD, &HFF))
         Catch ex As Exception
             Dim message As Byte() = Encoding.Unicode.GetBytes(ex.Message)
