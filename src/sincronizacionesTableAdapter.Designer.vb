@@ -62,7 +62,7 @@ Public Class sincronizacionesTableAdapter
             Dim i As Integer = 0
             Do While (i < Me.CommandCollection.Length)
                 If (Not (Me.CommandCollection(i)) Is Nothing) Then
-                    CType(Me.CommandCollection(i),Global.System.Data.SqlClient.SqlCommand).Connection = value
+                    Me.CommandCollection(i).Connection = value
                 End If
                 i = (i + 1)
             Loop
@@ -237,8 +237,7 @@ Public Class sincronizacionesTableAdapter
         If (Me.ClearBeforeFill = true) Then
             dataTable.Clear
         End If
-        Dim returnValue As Integer = Me.Adapter.Fill(dataTable)
-        Return returnValue
+        Return Me.Adapter.Fill(dataTable)
     End Function
     
     <Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
